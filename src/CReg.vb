@@ -8,10 +8,10 @@ Imports System.Text
 Public Class CReg
     Public Const HKEY_LOCAL_MACHINE As Integer = &H80000002
     Public Const ERROR_SUCCESS As Integer = 0
-    Public Shared HKCR As IntPtr
-    Public Shared HKCU As IntPtr
-    Public Shared HKLM As IntPtr
-    Public Shared HKU As IntPtr
+    Public Shared HKCR As IntPtr = intPtrkeyName("HKCR")
+    Public Shared HKCU As IntPtr = intPtrkeyName("HKCU")
+    Public Shared HKLM As IntPtr = intPtrkeyName("HKLM")
+    Public Shared HKU As IntPtr = intPtrkeyName("HKU")
     ''' <summary>
     ''' Set by EnumKey to the byte length of the name buffer after each subkey it reads.
     ''' </summary>
