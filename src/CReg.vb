@@ -253,8 +253,7 @@ Public Class CReg
 
     ''' <summary>
     ''' strName must already have room for at least 50 entries, because it is filled by index and
-    ''' never resized. At most 50 subkeys are read, and the count is returned when enumeration stops
-    ''' before that.
+    ''' never resized. At most 50 subkeys are read, and the count of names filled in is returned.
     ''' </summary>
     Public Shared Function EnumKey(ByVal RootKey As IntPtr, ByVal keyName As String, ByRef strName() As String) As Integer
         Dim hkey As IntPtr = System.IntPtr.Zero
@@ -278,16 +277,17 @@ Public Class CReg
             While icount < 50
                 result = RegEnumKeyEx(hkey, icount, lpName, lpcbNameMAX, 0, 0, 0, 0)
                 If (result = 0) Then
-                    strName(icount) = System.Text.Encoding.Unicode.GetString(lpName, 0, lpName.Length)
+                    strName(icount) = System.Text.Encoding.Unicode.GetString(lpName, 0, lpcbNameMAX * 2)
                     icount = icount + 1
                     intStep = lpName.Length
-                    ' RegEnumKeyEx overwrites the size argument with the name length, so it is
-                    ' reset to 200 before the next index.
+                    ' RegEnumKeyEx overwrites the size argument with the name length in characters,
+                    ' which the name is decoded by; it is reset to 200 before the next index.
                     lpcbNameMAX = 200
                 Else
                     Return icount
                 End If
             End While
+            Return icount
         Finally
             If System.IntPtr.Zero.ToInt32() <> hkey.ToInt32() Then
                 RegCloseKey(hkey)

@@ -47,5 +47,21 @@ Public Class CRegTests
         Assert.NotEqual(0, CReg.LoadDriver("Drivers\TouchKit"))
         Assert.Equal(0, CReg.LoadDriver("Drivers\Missing"))
     End Sub
-End Class
 
+    <Fact>
+    Public Sub EnumKeyGivesExactNamesAndAtMostFifty()
+        Dim names(49) As String
+        For Each name In {"Default", "Calibration", "Dll"}
+            CReg.CreateKey(CReg.HKLM, "Drivers\TouchKit\" & name)
+        Next
+        Assert.Equal(3, CReg.EnumKey(CReg.HKLM, "Drivers\TouchKit", names))
+        Assert.Equal({"Calibration", "Default", "Dll"}, names.Take(3))
+
+        names = New String(49) {}
+        For i = 0 To 54
+            CReg.CreateKey(CReg.HKLM, "Drivers\USB\LoadClients\" & i.ToString("00"))
+        Next
+        Assert.Equal(50, CReg.EnumKey(CReg.HKLM, "Drivers\USB\LoadClients", names))
+        Assert.Equal("49", names(49))
+    End Sub
+End Class
