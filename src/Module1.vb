@@ -32,15 +32,15 @@ Module Module1
             End If
 
             If System.IO.Directory.Exists(path1) Then
-                ' Only subfolders are counted. If files remain, the non-recursive Delete throws
-                ' and the Catch ends the method, leaving the start menu folders in place.
-                If System.IO.Directory.GetDirectories(path1).Length = 0 Then
+                ' Files and subfolders are both counted, so a folder that still holds another
+                ' driver's files is kept.
+                If System.IO.Directory.GetFileSystemEntries(path1).Length = 0 Then
                     System.IO.Directory.Delete(path1)
                 End If
             End If
 
             If System.IO.Directory.Exists(path) Then
-                If System.IO.Directory.GetDirectories(path).Length = 0 Then
+                If System.IO.Directory.GetFileSystemEntries(path).Length = 0 Then
                     System.IO.Directory.Delete(path)
                 End If
             End If

@@ -77,4 +77,19 @@ Public Class Module1Tests
         Assert.All(ProgramFolders, Sub(programFolder) Assert.True(Directory.Exists(programFolder)))
         Assert.All(Keys, Sub(key) Assert.True(KeyExists(key)))
     End Sub
+
+    <Fact>
+    Public Sub DeleteFilesKeepsOnlyParentsThatHoldOtherFiles()
+        CreateDriver()
+        File.WriteAllText("/CompactFlash/Drivers/other.dll", "")
+        Assert.Empty(Answering("OK", AddressOf Module1.DeleteFiles))
+        Assert.False(Directory.Exists("/CompactFlash/Drivers/USB TOUCH"))
+        Assert.True(File.Exists("/CompactFlash/Drivers/other.dll"))
+        Assert.All(ProgramFolders, Sub(programFolder) Assert.False(Directory.Exists(programFolder)))
+
+        File.Delete("/CompactFlash/Drivers/other.dll")
+        CreateDriver()
+        Assert.Empty(Answering("OK", AddressOf Module1.DeleteFiles))
+        Assert.False(Directory.Exists("/CompactFlash/Drivers"))
+    End Sub
 End Class
