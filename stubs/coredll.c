@@ -218,8 +218,7 @@ int RegEnumKeyEx(intptr_t hkey, int index, char *name, int *length, int reserved
     while (dir && (e = readdir(dir))) {
         if (!strcmp(e->d_name, ".") || !strcmp(e->d_name, ".."))
             continue;
-        child = malloc(strlen(path) + strlen(e->d_name) + 1);
-        sprintf(child, "%s%s", path, e->d_name);
+        child = path_at(hkey, e->d_name);
         if (is_dir(child)) {
             names = realloc(names, sizeof(char *) * (count + 1));
             names[count++] = strdup(e->d_name);
