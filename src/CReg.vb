@@ -271,8 +271,8 @@ Public Class CReg
 
             lpcbName = 0
             lpcbNameMAX = 200
-            ' ReDim with an upper bound of 200 gives a 201-byte buffer.
-            ReDim lpName(lpcbNameMAX)
+            ' lpcbNameMAX counts UTF-16 characters, so the buffer gets two bytes for each.
+            ReDim lpName(lpcbNameMAX * 2)
 
             While icount < 50
                 result = RegEnumKeyEx(hkey, icount, lpName, lpcbNameMAX, 0, 0, 0, 0)

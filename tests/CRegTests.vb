@@ -51,11 +51,12 @@ Public Class CRegTests
     <Fact>
     Public Sub EnumKeyGivesExactNamesAndAtMostFifty()
         Dim names(49) As String
-        For Each name In {"Default", "Calibration", "Dll"}
+        Dim longName As New String("K"c, 150)
+        For Each name In {"Default", "Calibration", "Dll", longName}
             CReg.CreateKey(CReg.HKLM, "Drivers\TouchKit\" & name)
         Next
-        Assert.Equal(3, CReg.EnumKey(CReg.HKLM, "Drivers\TouchKit", names))
-        Assert.Equal({"Calibration", "Default", "Dll"}, names.Take(3))
+        Assert.Equal(4, CReg.EnumKey(CReg.HKLM, "Drivers\TouchKit", names))
+        Assert.Equal({"Calibration", "Default", "Dll", longName}, names.Take(4))
 
         names = New String(49) {}
         For i = 0 To 54
