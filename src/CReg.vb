@@ -45,7 +45,7 @@ Public Class CReg
     Private Declare Function RegDeleteKey Lib "coredll.dll" Alias "RegDeleteKey" (ByVal hkey As IntPtr, ByVal subkeyName As String) As Integer
     Private Declare Function RegDeleteValue Lib "coredll.dll" Alias "RegDeleteValue" (ByVal hkey As IntPtr, ByVal valueName As String) As Integer
     Private Declare Function RegCloseKey Lib "coredll.dll" Alias "RegCloseKey" (ByVal hkey As IntPtr) As Integer
-    Private Declare Function RegEnumKeyEx Lib "coredll.dll" Alias "RegEnumKeyEx" (ByVal hkey As IntPtr, ByVal dwIndex As Integer, ByVal lpName As Byte(), ByRef lpcbName As Integer, ByVal lpReserved As Integer, ByVal lpClass As String, ByRef lpcbClass As Integer, ByVal ByVallpftLastWriteTime As Integer) As Integer
+    Private Declare Function RegEnumKeyEx Lib "coredll.dll" Alias "RegEnumKeyEx" (ByVal hkey As IntPtr, ByVal dwIndex As Integer, ByVal lpName As Byte(), ByRef lpcbName As Integer, ByVal lpReserved As Integer, ByVal lpClass As String, ByRef lpcbClass As Integer, ByVal lpftLastWriteTime As Integer) As Integer
     Private Declare Function RegEnumKey Lib "coredll.dll" Alias "RegEnumKey" (ByVal hKey As IntPtr, ByVal dwIndex As Integer, ByVal lpName As String, ByVal cbName As Integer) As Integer
 
     ''' <summary>
