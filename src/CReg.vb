@@ -90,7 +90,7 @@ Public Class CReg
         Finally
             ' hkey stays zero when the call failed, so only a handle that was actually obtained
             ' gets closed.
-            If System.IntPtr.Zero.ToInt32() <> hkey.ToInt32() Then
+            If hkey <> System.IntPtr.Zero Then
                 RegCloseKey(hkey)
             End If
         End Try
@@ -112,7 +112,7 @@ Public Class CReg
             Dim buf As Byte() = System.Text.Encoding.Unicode.GetBytes(stringData & "" & Chr(0))
             Return RegSetValueEx(hkey, valueName, 0, KeyType.StringKey, buf, buf.Length)
         Finally
-            If System.IntPtr.Zero.ToInt32() <> hkey.ToInt32() Then
+            If hkey <> System.IntPtr.Zero Then
                 RegCloseKey(hkey)
             End If
         End Try
@@ -131,7 +131,7 @@ Public Class CReg
             Dim buf As Byte() = System.BitConverter.GetBytes(dwordData)
             Return RegSetValueEx(hkey, valueName, 0, KeyType.DwordKey, buf, buf.Length)
         Finally
-            If System.IntPtr.Zero.ToInt32() <> hkey.ToInt32() Then
+            If hkey <> System.IntPtr.Zero Then
                 RegCloseKey(hkey)
             End If
         End Try
@@ -179,7 +179,7 @@ Public Class CReg
             stringResult = System.Text.Encoding.Unicode.GetString(buf, 0, dataLength - 2)
             Return ERROR_SUCCESS
         Finally
-            If System.IntPtr.Zero.ToInt32() <> hkey.ToInt32() Then
+            If hkey <> System.IntPtr.Zero Then
                 RegCloseKey(hkey)
             End If
         End Try
@@ -217,7 +217,7 @@ Public Class CReg
             dwordResult = System.BitConverter.ToInt32(buf, 0)
             Return ERROR_SUCCESS
         Finally
-            If System.IntPtr.Zero.ToInt32() <> hkey.ToInt32() Then
+            If hkey <> System.IntPtr.Zero Then
                 RegCloseKey(hkey)
             End If
         End Try
@@ -235,7 +235,7 @@ Public Class CReg
             End If
             Return RegDeleteValue(hkey, valueName)
         Finally
-            If System.IntPtr.Zero.ToInt32() <> hkey.ToInt32() Then
+            If hkey <> System.IntPtr.Zero Then
                 RegCloseKey(hkey)
             End If
         End Try
@@ -289,7 +289,7 @@ Public Class CReg
             End While
             Return icount
         Finally
-            If System.IntPtr.Zero.ToInt32() <> hkey.ToInt32() Then
+            If hkey <> System.IntPtr.Zero Then
                 RegCloseKey(hkey)
             End If
         End Try
