@@ -109,7 +109,7 @@ Public Class CReg
 
             ' The UTF-16 terminator is stored with the data, so "AB" becomes 6 bytes, and that
             ' length is passed as cbData.
-            Dim buf As Byte() = System.Text.Encoding.Unicode.GetBytes(stringData & "" & Chr(0))
+            Dim buf As Byte() = System.Text.Encoding.Unicode.GetBytes(stringData & Chr(0))
             Return RegSetValueEx(hkey, valueName, 0, KeyType.StringKey, buf, buf.Length)
         Finally
             If hkey <> System.IntPtr.Zero Then
@@ -259,7 +259,6 @@ Public Class CReg
         Dim hkey As IntPtr = System.IntPtr.Zero
         Dim icount As Integer = 0
         Dim result As Integer
-        Dim lpcbName As Integer
         Dim lpcbNameMAX As Integer
         Dim lpName As Byte()
         Try
@@ -269,7 +268,6 @@ Public Class CReg
                 Return result
             End If
 
-            lpcbName = 0
             lpcbNameMAX = 200
             ' lpcbNameMAX counts UTF-16 characters, so the buffer gets two bytes for each.
             ReDim lpName(lpcbNameMAX * 2)
