@@ -18,12 +18,12 @@ Module Module1
     End Sub
 
     Public Sub DeleteFiles()
-        Dim path As Object = "\CompactFlash\Drivers"
-        Dim path1 As Object = "\CompactFlash\Drivers\USB TOUCH"
-        Dim path2 As Object = "\CompactFlash\Drivers\USB TOUCH\priviRia"
-        Dim path3 As Object = "\Windows\Programs\USB TOUCH\priviRia"
-        Dim path4 As Object = "\Windows\程式集\USB TOUCH\priviRia"
-        Dim path5 As Object = "\Windows\程序\USB TOUCH\priviRia"
+        Dim path As String = "\CompactFlash\Drivers"
+        Dim path1 As String = "\CompactFlash\Drivers\USB TOUCH"
+        Dim path2 As String = "\CompactFlash\Drivers\USB TOUCH\priviRia"
+        Dim path3 As String = "\Windows\Programs\USB TOUCH\priviRia"
+        Dim path4 As String = "\Windows\程式集\USB TOUCH\priviRia"
+        Dim path5 As String = "\Windows\程序\USB TOUCH\priviRia"
         Try
             ' The innermost folder is deleted first so its parents can then be tested for
             ' emptiness.
